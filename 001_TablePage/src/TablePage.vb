@@ -617,7 +617,7 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
           encOption.Width = w
           encOption.Height = h
           If Not fn Is Nothing Then
-              encOption.Hints.Add(ZXing.EncodeHintType.FONT, fn)
+              DirectCast(writer.Renderer, ZXing.Rendering.BitmapRenderer).TextFont = fn
           Else
               ' With no font the barcode is drawn without its human-readable text.
               encOption.PureBarcode = True
