@@ -84,16 +84,16 @@ Public Class FrmCtrlWithWB
         Return dictDB.FetchString(k)
     End Function
     Public Function dictFirstKey(k As String) As String
-        Return dictDB.FirstKey()(k)
+        Return dictDB.FirstKey()
     End Function
     Public Function dictNextKey(k As String) As String
-        Return dictDB.FirstKey()(k)
+        Return dictDB.NextKey()
     End Function
     Public Function dictRemove(k As String) As Boolean
-        Return dictDB.FetchString(k)
+        Return dictDB.Delete(k)
     End Function
     Public Function dictExists(k As String) As Boolean
-        Return dictDB.FetchString(k)
+        Return dictDB.Exists(k)
     End Function
     Public Function dictSet(k As String, v As String) As Boolean
         Return dictDB.StoreString(k, v)
