@@ -272,8 +272,8 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
 
     '绘制单元格
     Dim pageMargins As Margins = Me.DefaultPageSettings.Margins
-    Dim offsetX As Integer = pageMargins.Left * scale
-    Dim offsetY As Integer = pageMargins.Top * scale
+    Dim offsetX As Integer = pageMargins.Left
+    Dim offsetY As Integer = pageMargins.Top
 
     Dim Node As XmlElement
 
