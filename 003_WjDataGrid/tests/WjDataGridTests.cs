@@ -1,23 +1,235 @@
+using System;
+using System.Collections.Generic;
 using System.Data;
+using System.Diagnostics;
+using System.Drawing;
+using System.Threading;
+using Timer = System.Windows.Forms.Timer;
 using System.Windows.Forms;
 using Xunit;
+using WjDataGrid;
 
-public class WjDataGridTests
+public class WjDataGridTests : IDisposable
 {
+    // Opens ProcessCmdKey and GridHScrolled to the tests, as a form's keys and scroll bar reach them.
+    class Grid : WjDataGrid.WjDataGrid
+    {
+        public bool Key(Keys keys)
+        {
+            var msg = Message.Create(Handle, 0x100, (IntPtr)keys, IntPtr.Zero);
+            return ProcessCmdKey(ref msg, keys);
+        }
+
+        public ScrollBar HBar => HorizScrollBar;
+
+        public void Scroll(ScrollEventType type, int newValue) => GridHScrolled(HorizScrollBar, new ScrollEventArgs(type, newValue));
+    }
+
+    readonly Form form = new Form { StartPosition = FormStartPosition.Manual, Location = Point.Empty, Size = new Size(400, 300) };
+    readonly Grid grid = new Grid { Location = Point.Empty, Size = new Size(250, 200) };
+    readonly ListBox list = new ListBox { Location = new Point(260, 0), Size = new Size(120, 100) };
+
+    public WjDataGridTests()
+    {
+        var table = new DataTable("items");
+        var style = new DataGridTableStyle { MappingName = "items" };
+        grid.TableStyles.Add(style);
+        for (int c = 0; c < 6; c++)
+        {
+            table.Columns.Add("c" + c);
+            style.GridColumnStyles.Add(new DataGridTextBoxColumn { MappingName = "c" + c, Width = c == 2 ? 0 : 50 });
+        }
+        for (int r = 0; r < 3; r++)
+            table.Rows.Add("a", "b", "c", "d", "e", "f");
+        grid.DataSource = new DataView(table);
+        list.Items.AddRange(new object[] { "one", "two" });
+        list.Visible = false;
+        grid.HshList["1"] = list;
+        form.Controls.AddRange(new Control[] { grid, list });
+        form.Show();
+        Pump(() => false, 5);
+        Process.Start("xdotool", "mousemove 100 100").WaitForExit();
+        form.Activate();
+        grid.Focus();
+        Pump(() => false, 5);
+    }
+
+    public void Dispose() => form.Dispose();
+
+    static void Pump(Func<bool> done, int rounds = 100)
+    {
+        for (int i = 0; i < rounds && !done(); i++)
+        {
+            Application.DoEvents();
+            Thread.Sleep(20);
+        }
+    }
+
+    void ShowList(int listShow, int column = 1)
+    {
+        grid.CurrentCell = new DataGridCell(0, column);
+        grid.ListShow = listShow;
+        list.Visible = true;
+    }
+
+    // Runs the steps from the form's message loop, where keys pass ProcessCmdKey, one a tick.
+    void Run(params Action[] steps)
+    {
+        var queue = new Queue<Action>(steps);
+        var timer = new Timer { Interval = 300 };
+        timer.Tick += (s, e) => { if (queue.Count > 0) queue.Dequeue()(); else form.Close(); };
+        timer.Start();
+        Application.Run(form);
+        timer.Dispose();
+    }
+
+    [Fact]
+    public void EnterMovesDownOrRight()
+    {
+        Run(() => { grid.KeyEnterMode = 1; KB.Send(13); },
+            () => Assert.Equal(new DataGridCell(1, 0), grid.CurrentCell),
+            () => { grid.KeyEnterMode = 0; KB.Send(13); },
+            () => Assert.Equal(new DataGridCell(1, 1), grid.CurrentCell));
+    }
+
+    [Fact]
+    public void EdgesSwallowRightAndLeftAndKeysSetTheDirection()
+    {
+        Assert.True(grid.Key(Keys.Left));
+        Assert.Equal(-1, grid.LeftOrRight);
+        grid.CurrentCell = new DataGridCell(0, 5);
+        Assert.True(grid.Key(Keys.Right));
+        Assert.Equal(1, grid.LeftOrRight);
+        var direction = new Dictionary<Keys, int> { { Keys.Tab, 1 }, { Keys.Shift | Keys.Tab, -1 }, { Keys.A, 0 } };
+        foreach (var pair in direction)
+        {
+            grid.Key(pair.Key);
+            Assert.Equal(pair.Value, grid.LeftOrRight);
+        }
+    }
+
+    [Fact]
+    public void ArrowsEnterMoveThroughAndLeaveTheList()
+    {
+        ShowList(1);
+        Assert.True(grid.Key(Keys.Down));
+        Pump(() => list.Focused);
+        Assert.True(list.Focused);
+        grid.Key(Keys.Down);
+        grid.Key(Keys.Down);
+        grid.Key(Keys.Down);
+        Assert.Equal(1, list.SelectedIndex);
+        grid.Key(Keys.Up);
+        grid.Key(Keys.Up);
+        Assert.True(list.Focused);
+        grid.ListGotoCell = true;
+        Assert.True(grid.Key(Keys.Up));
+        Pump(() => grid.ContainsFocus);
+        Assert.Equal(-1, list.SelectedIndex);
+        Assert.True(grid.ContainsFocus);
+        // A list above the cell: Up enters it and Down at its end leaves it.
+        ShowList(-1);
+        grid.Key(Keys.Up);
+        Pump(() => list.Focused);
+        grid.Key(Keys.Up);
+        Assert.Equal(0, list.SelectedIndex);
+        grid.Key(Keys.Down);
+        grid.Key(Keys.Down);
+        Pump(() => grid.ContainsFocus);
+        Assert.True(grid.ContainsFocus);
+    }
+
+    [Fact]
+    public void KeysInAFocusedListSendKeysOrHideIt()
+    {
+        ShowList(1);
+        grid.Key(Keys.Down);
+        Pump(() => list.Focused);
+        Assert.True(grid.Key(Keys.Return));
+        Assert.True(grid.Key(Keys.Shift | Keys.Up));
+        Assert.Equal(new DataGridCell(0, 1), grid.CurrentCell);
+        grid.Key(Keys.ShiftKey | Keys.Space | Keys.Control);
+        Assert.False(list.Visible);
+        Assert.Equal(0, grid.ListShow);
+    }
+
+    [Fact]
+    public void DeleteAndShiftArrowsUnselectTheRow()
+    {
+        grid.Select(0);
+        grid.Key(Keys.Delete);
+        Assert.False(grid.IsSelected(0));
+        ShowList(-1);
+        grid.Select(0);
+        grid.Key(Keys.Shift | Keys.Up);
+        Assert.False(grid.IsSelected(0));
+    }
+
+    [Fact]
+    public void NextAndPreviousCellSkipZeroWidthColumns()
+    {
+        grid.CurrentCell = new DataGridCell(0, 1);
+        grid.SetNextCell();
+        Assert.Equal(3, grid.CurrentCell.ColumnNumber);
+        grid.SetPrevCell();
+        Assert.Equal(1, grid.CurrentCell.ColumnNumber);
+        grid.CurrentCell = new DataGridCell(0, 5);
+        grid.SetNextCell();
+        Assert.Equal(5, grid.CurrentCell.ColumnNumber);
+    }
+
+    [Fact]
+    public void ControlUpAndDownAnswerTrueOnlyWhenAListTakesTheKey()
+    {
+        Assert.Null(grid.ControlDown());
+        ShowList(1);
+        Assert.Equal(true, grid.ControlDown());
+        Pump(() => list.Focused);
+        Assert.Equal(0, list.SelectedIndex);
+        Assert.Equal(true, grid.ControlUp());
+        Pump(() => grid.ContainsFocus);
+        Assert.True(grid.ContainsFocus);
+        Assert.Null(grid.ControlUp());
+    }
+
     [Fact]
     public void CountsTheColumnsOfTheTableStyle()
     {
-        var table = new DataTable("items");
-        table.Columns.Add("code");
-        table.Columns.Add("name");
-        var style = new DataGridTableStyle { MappingName = "items" };
-        using (var grid = new WjDataGrid.WjDataGrid())
-        {
-            grid.TableStyles.Add(style);
-            style.GridColumnStyles.Add(new DataGridTextBoxColumn { MappingName = "code" });
-            style.GridColumnStyles.Add(new DataGridTextBoxColumn { MappingName = "name" });
-            grid.DataSource = new DataView(table);
-            Assert.Equal(2, grid.GetGridColCount());
-        }
+        Assert.Equal(6, grid.GetGridColCount());
+    }
+
+    [Fact]
+    public void SmallScrollStepsBecomeLargeOnes()
+    {
+        // At the left edge a small step right goes a whole screen.
+        list.Visible = true;
+        list.Focus();
+        grid.Scroll(ScrollEventType.SmallIncrement, 5);
+        Assert.Equal(1, grid.FirstVisibleColumn);
+        // In the middle a small step left is taken once, then becomes a screen step back.
+        grid.HBar.Value = 100;
+        grid.Scroll(ScrollEventType.SmallDecrement, 160);
+        Assert.Equal(4, grid.FirstVisibleColumn);
+        grid.Scroll(ScrollEventType.SmallDecrement, 160);
+        Assert.Equal(1, grid.FirstVisibleColumn);
+    }
+
+    [Fact]
+    public void SendPressesKeysInOrderAndReleasesThemInReverse()
+    {
+        var box = new TextBox();
+        var seen = new List<string>();
+        box.KeyDown += (s, e) => seen.Add("+" + e.KeyCode);
+        box.KeyUp += (s, e) => seen.Add("-" + e.KeyCode);
+        form.Controls.Add(box);
+        box.Focus();
+        KB.Send(37);
+        KB.Send(38, 39);
+        KB.Send(37, 38, 40);
+        KB.CaptureForm();
+        Pump(() => seen.Count >= 13);
+        KB.Send(0x2C); // CaptureForm leaves Print Screen down
+        Assert.Equal(new[] { "+Left", "-Left", "+Up", "+Right", "-Right", "-Up", "+Left", "+Up", "+Down", "-Down", "-Up", "-Left", "+PrintScreen" }, seen.GetRange(0, 13));
+        Assert.Equal(Environment.OSVersion.Version.Major, KB.GetOsMajorVersion());
     }
 }
