@@ -64,7 +64,9 @@ Namespace Mono.WebKit
             Dim result As Object = Nothing
             Dim name = c.MethodName
             If name.StartsWith("add_") Then
-                handlers(name.Substring(4)) = [Delegate].Combine(If(handlers.ContainsKey(name.Substring(4)), handlers(name.Substring(4)), Nothing), CType(c.Args(0), [Delegate]))
+                Dim eventName = name.Substring(4), before As [Delegate] = Nothing
+                handlers.TryGetValue(eventName, before)
+                handlers(eventName) = [Delegate].Combine(before, CType(c.Args(0), [Delegate]))
             ElseIf page IsNot Nothing Then
                 result = InvokeOnPage(name, c.Args)
             ElseIf name = "Load" Then
