@@ -26,7 +26,7 @@ static class Program
         grid.TableStyles.Add(style);
         grid.DataSource = new DataView(table);
 
-        var units = new ListBox { Location = new Point(290, 160), Size = new Size(100, 60) };
+        var units = new ListBox { Location = new Point(236, 90), Size = new Size(100, 60) };
         units.Items.AddRange(new object[] { "kg", "l", "pcs" });
         grid.HshList["3"] = units;
         grid.CurrentCellChanged += (s, e) =>
@@ -35,9 +35,19 @@ static class Program
             grid.ListShow = units.Visible ? 1 : 0;
         };
         units.Visible = false;
+        // The host's part of Enter in the list, which the grid turns into F16: the item goes into the
+        // cell, once the grid's edit box, still holding the old text, is dropped.
+        units.KeyDown += (s, e) =>
+        {
+            if (e.KeyCode != Keys.F16 || units.SelectedItem == null) return;
+            grid.EndEdit(style.GridColumnStyles[3], grid.CurrentRowIndex, true);
+            grid[grid.CurrentCell] = units.SelectedItem;
+            grid.Focus();
+        };
+        grid.Controls.Add(units);
 
         var form = new Form { Text = "Orders", ClientSize = new Size(400, 230) };
-        form.Controls.AddRange(new Control[] { grid, units });
+        form.Controls.Add(grid);
         Application.Run(form);
     }
 }

@@ -27,7 +27,7 @@ public class WjDataGridTests : IDisposable
 
     readonly Form form = new Form { StartPosition = FormStartPosition.Manual, Location = Point.Empty, Size = new Size(400, 300) };
     readonly Grid grid = new Grid { Location = Point.Empty, Size = new Size(250, 200) };
-    readonly ListBox list = new ListBox { Location = new Point(260, 0), Size = new Size(120, 100) };
+    readonly ListBox list = new ListBox { Location = new Point(130, 40), Size = new Size(110, 100) };
 
     public WjDataGridTests()
     {
@@ -45,7 +45,8 @@ public class WjDataGridTests : IDisposable
         list.Items.AddRange(new object[] { "one", "two" });
         list.Visible = false;
         grid.HshList["1"] = list;
-        form.Controls.AddRange(new Control[] { grid, list });
+        grid.Controls.Add(list);
+        form.Controls.Add(grid);
         form.Show();
         Pump(() => false, 5);
         Process.Start("xdotool", "mousemove 100 100").WaitForExit();
@@ -124,10 +125,12 @@ public class WjDataGridTests : IDisposable
         Assert.True(list.Focused);
         grid.ListGotoCell = true;
         Assert.True(grid.Key(Keys.Up));
-        Pump(() => grid.ContainsFocus);
+        Pump(() => !list.Focused);
         Assert.Equal(-1, list.SelectedIndex);
-        Assert.True(grid.ContainsFocus);
-        // A list above the cell: Up enters it and Down at its end leaves it.
+        Assert.True(grid.ContainsFocus && !list.Focused);
+        // A list above the cell: Up enters it and Down at its end leaves it. The grid comes from
+        // another cell, so that it edits the cell again, as after a user's move.
+        grid.CurrentCell = new DataGridCell(1, 1);
         ShowList(-1);
         grid.Key(Keys.Up);
         Pump(() => list.Focused);
@@ -135,22 +138,27 @@ public class WjDataGridTests : IDisposable
         Assert.Equal(0, list.SelectedIndex);
         grid.Key(Keys.Down);
         grid.Key(Keys.Down);
-        Pump(() => grid.ContainsFocus);
-        Assert.True(grid.ContainsFocus);
+        Pump(() => !list.Focused);
+        Assert.True(grid.ContainsFocus && !list.Focused);
     }
 
     [Fact]
     public void KeysInAFocusedListSendKeysOrHideIt()
     {
+        var keys = new List<Keys>();
+        list.KeyDown += (s, e) => keys.Add(e.KeyCode);
         ShowList(1);
         grid.Key(Keys.Down);
         Pump(() => list.Focused);
-        Assert.True(grid.Key(Keys.Return));
-        Assert.True(grid.Key(Keys.Shift | Keys.Up));
-        Assert.Equal(new DataGridCell(0, 1), grid.CurrentCell);
-        grid.Key(Keys.ShiftKey | Keys.Space | Keys.Control);
-        Assert.False(list.Visible);
-        Assert.Equal(0, grid.ListShow);
+        // A real Enter in the list reaches the list as F16, for the host to take the item.
+        Run(() => KB.Send(13), () => Assert.Equal(Keys.F16, Assert.Single(keys)), () =>
+        {
+            Assert.True(grid.Key(Keys.Shift | Keys.Up));
+            Assert.Equal(new DataGridCell(0, 1), grid.CurrentCell);
+            grid.Key(Keys.ShiftKey | Keys.Space | Keys.Control);
+            Assert.False(list.Visible);
+            Assert.Equal(0, grid.ListShow);
+        });
     }
 
     [Fact]
@@ -187,8 +195,8 @@ public class WjDataGridTests : IDisposable
         Pump(() => list.Focused);
         Assert.Equal(0, list.SelectedIndex);
         Assert.Equal(true, grid.ControlUp());
-        Pump(() => grid.ContainsFocus);
-        Assert.True(grid.ContainsFocus);
+        Pump(() => !list.Focused);
+        Assert.True(grid.ContainsFocus && !list.Focused);
         Assert.Null(grid.ControlUp());
     }
 
@@ -201,9 +209,11 @@ public class WjDataGridTests : IDisposable
     [Fact]
     public void SmallScrollStepsBecomeLargeOnes()
     {
-        // At the left edge a small step right goes a whole screen.
-        list.Visible = true;
-        list.Focus();
+        // At the left edge a small step right goes a whole screen. Focus is outside the grid: on
+        // Mono a scroll ends the grid's edit, and the layout that follows puts the bar back.
+        var box = new TextBox();
+        form.Controls.Add(box);
+        box.Focus();
         grid.Scroll(ScrollEventType.SmallIncrement, 5);
         Assert.Equal(1, grid.FirstVisibleColumn);
         // In the middle a small step left is taken once, then becomes a screen step back.
