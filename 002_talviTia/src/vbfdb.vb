@@ -1,7 +1,7 @@
 Option Explicit On
 
 Friend Class vbfdb
-    Private dbf As Integer = 0          'database file handle'
+    Private dbf As IntPtr = 0           'database file handle'
     Private dbpath As String
     Private pwd As String
     Private rwc As Integer
@@ -40,7 +40,7 @@ Friend Class vbfdb
         End If
         pwd = password
         ' eno receives the native error number, and a zero handle means the open failed.
-        dbf = CType(vbfdb_open(dbpath, rwc, 666, opt, Nothing, eno, pwd), System.Int32)
+        dbf = vbfdb_open(dbpath, rwc, 666, opt, Nothing, eno, pwd)
         If dbf = 0 Then
             Return False
         Else
@@ -84,7 +84,7 @@ Friend Class vbfdb
     End Function
 
     Friend Function Open() As Boolean
-        dbf = CType(vbfdb_open(dbpath, rwc, 666, opt, Nothing, eno, pwd), System.Int32)
+        dbf = vbfdb_open(dbpath, rwc, 666, opt, Nothing, eno, pwd)
         If dbf = 0 Then
             Return False
         Else
@@ -249,7 +249,7 @@ Friend Class vbfdb
             Return -4
         End If
         Dim k() As Byte = CType(str2byte(key), System.Byte())
-        If val Is Nothing Then
+        If val Is Nothing OrElse val.Length = 0 Then
             Return vbfdb_store(dbf, k(0), k.GetLength(0), CType(0, System.Byte), 0)
         Else
             Return vbfdb_store(dbf, k(0), k.GetLength(0), val(0), val.GetLength(0))

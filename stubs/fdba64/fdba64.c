@@ -1,6 +1,6 @@
 /* Stand-in for fdba64.dll, the native key-value store that vbfdb (002_talviTia) calls.
  * It hands the storing on to GDBM: the file is a plain GDBM file, and opt and the password
- * change nothing. Handles are small numbers (vbfdb keeps them in an Integer, 0 means failure).
+ * change nothing. A handle is a pointer to the file's slot (0 means failure).
  * A '\' in a file name is read as '/', as MONO_IOMAP=all does on the managed side. */
 #include <gdbm.h>
 #include <stdlib.h>
@@ -20,7 +20,8 @@ static slot slots[MAX_FILES + 1];
 
 static slot *get(long h)
 {
-    return (h > 0 && h <= MAX_FILES && slots[h].db) ? &slots[h] : NULL;
+    slot *s = (slot *)h;
+    return (s > slots && s <= &slots[MAX_FILES] && s->db) ? s : NULL;
 }
 
 static vbdatum out(datum d)
@@ -52,7 +53,7 @@ long vbfdb_open(const char *file, int flags, int mode, int opt, void *fatal_func
         return 0;
     }
     slots[h].db = db;
-    return h;
+    return (long)&slots[h];
 }
 
 int vbfdb_close(long h)
