@@ -9,6 +9,7 @@ Public Class FrmCtrlWithWB
 
     Public Overridable Function ImportHtml(shtml As String) As Boolean Implements IExtWebbrowser.ImportHtml
         Me.Show()
+        If WebBrowser.Document Is Nothing Then WebBrowser.Navigate("about:blank")
         WebBrowser.Document.Write(shtml)
         Return True
     End Function
@@ -143,7 +144,7 @@ Public Class FrmCtrlWithWB
                 IO.File.Move(dictFile, bakfile)
                 IO.File.Move(newbakfile, dictFile)
             Catch ex As Exception
-
+                If Not IO.File.Exists(dictFile) Then IO.File.Move(bakfile, dictFile)
             End Try
         End If
     End Sub
@@ -152,7 +153,7 @@ Public Class FrmCtrlWithWB
     End Sub
 
     Private Sub WebBrowser_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs) Handles WebBrowser.DocumentCompleted
-        dictClose()
+        If dictDB IsNot Nothing Then dictClose()
     End Sub
 
     Private Sub SpliterFrame_Click(sender As Object, e As EventArgs) Handles SpliterFrame.Click

@@ -24,6 +24,14 @@ Public Class FrmCtrlWithWBTests
     End Sub
 
     <Fact>
+    Public Sub ImportHtmlBeforeAnyPageAndWithoutConfigStartsABlankPage()
+        Using frm As New FrmCtrlWithWB()
+            Assert.True(frm.ImportHtml("<p>x</p>"))
+            Assert.Equal("<p>x</p>", frm.WebBrowser.DocumentText)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SetGetExistsAndRemove()
         Using frm = NewForm()
             Assert.True(frm.dictOpen())
@@ -103,6 +111,7 @@ Public Class FrmCtrlWithWBTests
         Assert.NotEqual(0, db.StoreString("empty", ""))
         Assert.True(db.Exists("empty"))
         Assert.Null(db.FetchString("empty"))
+        Assert.NotEqual(0, db.Store("bytes", New Byte() {}))
         ' A second Close fails and sets the error number to -1.
         Assert.True(db.Close())
         Assert.False(db.Close())
