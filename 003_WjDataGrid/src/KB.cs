@@ -51,7 +51,10 @@ namespace WjDataGrid
         public static void CaptureForm()
         {
             if (blnAboveVer4())
+            {
                 keybd_event(VK_SNAPSHOT, 1, 0, 0);
+                keybd_event(VK_SNAPSHOT, 1, KEYEVENTF_KEYUP, 0);
+            }
             else
             {
                 keybd_event(VK_MENU, 0, 0, 0);
@@ -69,6 +72,7 @@ namespace WjDataGrid
             public int dwBuildNumber;
             public int dwPlatformId;
             [VBFixedString(128)]
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 128)]
             public string szCSDVersion;
         }
 
@@ -81,8 +85,7 @@ namespace WjDataGrid
             // GetVersionExA reads this size to pick the structure layout: five 4-byte ints plus a
             // 128-byte ANSI buffer, 5*4 + 128 = 148.
             udtOSInfo.dwOSVersionInfoSize = 148;
-            // The string is pre-sized so the marshalled buffer matches the 128 bytes declared in
-            // the size field.
+            // The string is marshalled inline as the 128-byte buffer that the size field counts.
             udtOSInfo.szCSDVersion = Strings.Space(128);
             // The return value is not checked; on failure the major version stays 0, so
             // blnAboveVer4 returns false.

@@ -237,9 +237,8 @@ public class WjDataGridTests : IDisposable
         KB.Send(38, 39);
         KB.Send(37, 38, 40);
         KB.CaptureForm();
-        Pump(() => seen.Count >= 13);
-        KB.Send(0x2C); // CaptureForm leaves Print Screen down
-        Assert.Equal(new[] { "+Left", "-Left", "+Up", "+Right", "-Right", "-Up", "+Left", "+Up", "+Down", "-Down", "-Up", "-Left", "+PrintScreen" }, seen.GetRange(0, 13));
+        Pump(() => seen.Count >= 14);
+        Assert.Equal(new[] { "+Left", "-Left", "+Up", "+Right", "-Right", "-Up", "+Left", "+Up", "+Down", "-Down", "-Up", "-Left", "+PrintScreen", "-PrintScreen" }, seen);
         Assert.Equal(Environment.OSVersion.Version.Major, KB.GetOsMajorVersion());
     }
 }
