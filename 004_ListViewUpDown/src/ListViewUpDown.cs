@@ -279,6 +279,7 @@ namespace ListViewUpDown
             }
             dialog.LV = LstMain;
             dialog.ShowDialog();
+            dialog.Dispose();
         }
 
         private ColumnHeader _ColumnHeader1;
