@@ -162,8 +162,8 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
       End If
     End If
 
-    ' A copy count equal to MaximumCopies is ignored, as is any value out of range.
-    If (copies > 0 And copies < PrinterSettings.MaximumCopies) Then
+    ' A copy count below 1 or above MaximumCopies is ignored.
+    If (copies > 0 And copies <= PrinterSettings.MaximumCopies) Then
       PrinterSettings.Copies = copies
       DefaultPageSettings.PrinterSettings.Copies = copies
     End If
@@ -249,6 +249,7 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
       DrawTd(Node, g, offsetX, offsetY, 1)
     Next
 
+    penA.Dispose() : penB.Dispose() : penC.Dispose() : penD.Dispose()
     penA = Nothing
     penB = Nothing
     penC = Nothing
@@ -282,6 +283,7 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
       DrawTd(Node, g, offsetX, offsetY, scale)
     Next
 
+    penA.Dispose() : penB.Dispose() : penC.Dispose() : penD.Dispose()
     penA = Nothing
     penB = Nothing
     penC = Nothing
@@ -373,7 +375,7 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
         padding = CInt(cellpadding)
         ' Padding larger than half the cell width or height is dropped. For a cell 40 wide,
         ' padding 25 becomes 0.
-        If padding > cell_w / 2 Or padding > cell_h / 2 Then
+        If padding * scale > cell_w / 2 Or padding * scale > cell_h / 2 Then
           padding = 0
         End If
       Else
@@ -480,15 +482,18 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
           i_size = CSng(sizeText) + IIf(scale > 1, scale, 0)
           cellFont = New Font(fontNames(fontFaceCode), i_size, fontStyles)
           bmp = CreateBarcode(borderPenCode, content, bw, bh, cellFont)
+          cellFont.Dispose()
         End If
 
         If Not bmp Is Nothing Then
           ' The image is drawn at its own size from the padded top-left corner. Barcode cells
           ' never get a border.
           g.DrawImage(bmp, cell_x + padding, cell_y + padding, bmp.Width, bmp.Height)
+          bmp.Dispose()
         End If
         content = Nothing
       End If
+      fm.Dispose()
       Return 1
     Else
 
@@ -544,14 +549,18 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
         ' text still overflows.
         While (s.Height > cell_h And i_size >= 7)
           i_size -= 2
-          f = New Font(f.Name, i_size, f.Style)
+          If f IsNot cellFont Then f.Dispose()
+          f = New Font(cellFont.Name, i_size, cellFont.Style)
           s = g.MeasureString(content, f, cell_w)
         End While
 
-        g.DrawString(content, f, New SolidBrush(Color.Black), rectf, fm)
+        g.DrawString(content, f, Brushes.Black, rectf, fm)
+        If f IsNot cellFont Then f.Dispose()
 
       End If
 
+      cellFont.Dispose()
+      fm.Dispose()
       Return 1
 
     End If
