@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Windows.Forms;
 using System.Data;
-using System.Runtime.CompilerServices;
 
 namespace WjDataGrid
 {
@@ -53,7 +52,7 @@ namespace WjDataGrid
 		{
             if (disposing)
             {
-                if (! (components == null))
+                if (components != null)
                 {
                     components.Dispose();
                 }
@@ -401,7 +400,7 @@ namespace WjDataGrid
                 {
                     // At the left edge, a small step right is turned into a large step.
                     sea = new ScrollEventArgs(ScrollEventType.LargeIncrement, SCRN_WIDTH);
-                    base.GridHScrolled(RuntimeHelpers.GetObjectValue(sender), sea);
+                    base.GridHScrolled(sender, sea);
                     return;
                 }
             }
@@ -416,7 +415,7 @@ namespace WjDataGrid
                     if (HScrollPos == HorizScrollBar.Value)
                     {
                         sea = new ScrollEventArgs(ScrollEventType.LargeDecrement, (se.NewValue - SCRN_WIDTH));
-                        base.GridHScrolled(RuntimeHelpers.GetObjectValue(sender), sea);
+                        base.GridHScrolled(sender, sea);
                         return;
                     }
                     else HScrollPos = HorizScrollBar.Value;
@@ -430,7 +429,7 @@ namespace WjDataGrid
                     if (HScrollPos == HorizScrollBar.Value)
                     {
                         sea = new ScrollEventArgs(ScrollEventType.LargeDecrement, (se.NewValue - SCRN_WIDTH));
-                        base.GridHScrolled(RuntimeHelpers.GetObjectValue(sender), sea);
+                        base.GridHScrolled(sender, sea);
                         return;
                     }
                     else HScrollPos = HorizScrollBar.Value;
@@ -442,13 +441,13 @@ namespace WjDataGrid
                         // The large increment keeps NewValue unchanged, while the decrement
                         // subtracts 80. For example, with NewValue 100 the decrement goes to 20.
                         sea = new ScrollEventArgs(ScrollEventType.LargeIncrement, se.NewValue);
-                        base.GridHScrolled(RuntimeHelpers.GetObjectValue(sender), sea);
+                        base.GridHScrolled(sender, sea);
                         return;
                     }
                     else HScrollPos = HorizScrollBar.Value;
                 }
             }
-			base.GridHScrolled(RuntimeHelpers.GetObjectValue(sender), se);
+			base.GridHScrolled(sender, se);
         }
 	}
 }
