@@ -174,11 +174,11 @@ namespace WjDataGrid
 						break;
 					case Keys.Return:
 						
-						// Enter inside a focused list sends a synthesized key 127 in place of
-						// Enter; the key handling for the list must react to that code.
+						// Enter inside a focused list sends a synthesized F16 in place of Enter;
+						// the key handling for the list must react to that key.
 						if (ListShow != 0 && ((ListBox) HshList[(CurrentCell.ColumnNumber.ToString())]).Focused)
 						{
-							KB.Send(127);
+							KB.Send((byte) Keys.F16);
 							return true;
 						}
 						
@@ -187,21 +187,21 @@ namespace WjDataGrid
 						// itself.
 						if (KeyEnterMode == 1)
 						{
-							KB.Send(40); //Down
+							KB.Send((byte) Keys.Down);
 						}
 						else
 						{
-							KB.Send(39); //Right
+							KB.Send((byte) Keys.Right);
 						}
 						return true;
-					// These flag combinations equal Shift+Down and Shift+Up; when the list opens
-					// in that direction, they send F2.
-					case Keys.RButton | Keys.MButton | Keys.Space | Keys.Shift:
+					// Shift+Up in a list that opens below the cell, and Shift+Down in one that opens
+					// above it, send F2.
+					case Keys.Shift | Keys.Up:
 						if (ListShow != 0)
 						{
 							if (ListShow == 1 && ((ListBox) HshList[(CurrentCell.ColumnNumber.ToString())]).Focused)
 							{
-								KB.Send(113); //F2
+								KB.Send((byte) Keys.F2);
 								return true;
 							}
 							else
@@ -210,12 +210,12 @@ namespace WjDataGrid
 							}
 						}
 						break;
-					case Keys.Back | Keys.Space | Keys.Shift:
+					case Keys.Shift | Keys.Down:
 						if (ListShow != 0)
 						{
 							if (ListShow == -1 && ((ListBox) HshList[(CurrentCell.ColumnNumber.ToString())]).Focused)
 							{
-								KB.Send(113); //F2
+								KB.Send((byte) Keys.F2);
 								return true;
 							}
 							else
@@ -224,9 +224,8 @@ namespace WjDataGrid
 							}
 						}
 						break;
-					// This combination equals Ctrl+Shift+Space; it hides the focused list and
-					// clears ListShow.
-					case Keys.ShiftKey | Keys.Space | Keys.Control:
+					// Ctrl+0 hides the focused list and clears ListShow.
+					case Keys.Control | Keys.D0:
 						if (ListShow != 0)
 						{
 							if (((ListBox) HshList[(CurrentCell.ColumnNumber.ToString())]).Focused)
@@ -239,8 +238,8 @@ namespace WjDataGrid
 					case Keys.Tab:
 						LeftOrRight = 1;
 						break;
-					// This combination equals Shift+Tab, so it counts as a leftward move.
-					case Keys.LButton | Keys.Back | Keys.Shift:
+					// Shift+Tab counts as a leftward move.
+					case Keys.Shift | Keys.Tab:
 						LeftOrRight = -1;
 						break;
 					case Keys.Delete:

@@ -155,7 +155,7 @@ public class WjDataGridTests : IDisposable
         {
             Assert.True(grid.Key(Keys.Shift | Keys.Up));
             Assert.Equal(new DataGridCell(0, 1), grid.CurrentCell);
-            grid.Key(Keys.ShiftKey | Keys.Space | Keys.Control);
+            grid.Key(Keys.Control | Keys.D0);
             Assert.False(list.Visible);
             Assert.Equal(0, grid.ListShow);
         });
