@@ -71,7 +71,6 @@ namespace WjDataGrid
             public int dwMinorVersion;
             public int dwBuildNumber;
             public int dwPlatformId;
-            [VBFixedString(128)]
             [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 128)]
             public string szCSDVersion;
         }
@@ -89,7 +88,7 @@ namespace WjDataGrid
             udtOSInfo.szCSDVersion = Strings.Space(128);
             // The return value is not checked; on failure the major version stays 0, so
             // blnAboveVer4 returns false.
-            int lngRetVal = GetVersionExA(ref udtOSInfo);
+            GetVersionExA(ref udtOSInfo);
             return udtOSInfo.dwMajorVersion;
         }
 
