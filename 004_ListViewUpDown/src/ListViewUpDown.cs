@@ -5,7 +5,6 @@ namespace ListViewUpDown
     using System.Diagnostics;
     using System.Runtime.CompilerServices;
     using System.Windows.Forms;
-    using Microsoft.VisualBasic.CompilerServices;
 
     /// <summary>
     /// A list of column settings with buttons that move the selected row up or down one place.
@@ -191,13 +190,13 @@ namespace ListViewUpDown
             {
                 return;
             }
-            int lastSelected = checked(selectedIndices.Count - 1);
+            int lastSelected = selectedIndices.Count - 1;
             int index;
             // MultiSelect is false, so this loop runs once at most.
-            for (int i = 0; i <= lastSelected; i = checked(i + 1))
+            for (int i = 0; i <= lastSelected; i++)
             {
                 index = selectedIndices[i];
-                int targetIndex = checked(index - 1);
+                int targetIndex = index - 1;
                 // The rows are swapped by exchanging sub-item texts, not by moving items. Both
                 // clones are taken first so that each side's old text survives the overwrite.
                 // Other item properties stay where they were.
@@ -205,8 +204,8 @@ namespace ListViewUpDown
                 ListViewItem itemToUp = (ListViewItem) LstMain.Items[targetIndex].Clone();
                 // The count comes from the moving row, so the neighbouring row must have at least
                 // as many sub-items.
-                int lastSubItem = checked(itemToDown.SubItems.Count - 1);
-                for (int j = 0; j <= lastSubItem; j = checked(j + 1))
+                int lastSubItem = itemToDown.SubItems.Count - 1;
+                for (int j = 0; j <= lastSubItem; j++)
                 {
                     LstMain.Items[targetIndex].SubItems[j].Text = itemToDown.SubItems[j].Text;
                     LstMain.Items[index].SubItems[j].Text = itemToUp.SubItems[j].Text;
@@ -230,20 +229,20 @@ namespace ListViewUpDown
                 return;
             }
             // The last row cannot move down.
-            if (selectedIndices[0] == checked(LstMain.Items.Count - 1))
+            if (selectedIndices[0] == LstMain.Items.Count - 1)
             {
                 return;
             }
-            int lastSelected = checked(selectedIndices.Count - 1);
+            int lastSelected = selectedIndices.Count - 1;
             int index;
-            for (int i = 0; i <= lastSelected; i = checked(i + 1))
+            for (int i = 0; i <= lastSelected; i++)
             {
                 index = selectedIndices[i];
-                int targetIndex = checked(index + 1);
+                int targetIndex = index + 1;
                 ListViewItem itemToDown = (ListViewItem) LstMain.Items[index].Clone();
                 ListViewItem itemToUp = (ListViewItem) LstMain.Items[targetIndex].Clone();
-                int lastSubItem = checked(itemToDown.SubItems.Count - 1);
-                for (int j = 0; j <= lastSubItem; j = checked(j + 1))
+                int lastSubItem = itemToDown.SubItems.Count - 1;
+                for (int j = 0; j <= lastSubItem; j++)
                 {
                     LstMain.Items[targetIndex].SubItems[j].Text = itemToDown.SubItems[j].Text;
                     LstMain.Items[index].SubItems[j].Text = itemToUp.SubItems[j].Text;
@@ -266,9 +265,9 @@ namespace ListViewUpDown
             dialog.TxtColName.Text = lvi.SubItems[0].Text;
             dialog.TxtShowName.Text = lvi.SubItems[1].Text;
             dialog.CmbExp.Text = lvi.SubItems[2].Text;
-            // Operators.CompareString treats null as an empty string, so an empty total name hides
-            // the total-name box and its prompt instead of showing a blank field.
-            if (Operators.CompareString(lvi.SubItems[3].Text, null, false) == 0)
+            // An empty total name hides the total-name box and its prompt instead of showing a
+            // blank field.
+            if (string.IsNullOrEmpty(lvi.SubItems[3].Text))
             {
                 dialog.TxtTotleName.Visible = false;
                 dialog.LblPrompt.Visible = false;
