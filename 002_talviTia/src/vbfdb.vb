@@ -110,7 +110,7 @@ Friend Class vbfdb
 
     ' Fdb SubRoutines'
 
-    Private Function str2byte(ByVal s As String)
+    Private Function str2byte(ByVal s As String) As Byte()
         ' Empty strings match this test too, so they map to Nothing rather than to an empty array.
         If s = Nothing Then
             Return Nothing
@@ -141,7 +141,7 @@ Friend Class vbfdb
         If key = Nothing Then
             Return False
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
+        Dim k() As Byte = str2byte(key)
         ' Passing k(0) by reference gives the native call the start of the key bytes. The length
         ' is counted in bytes, so key "ab" is 4 bytes in UTF-16.
         If vbfdb_exists(dbf, k(0), k.GetLength(0)) = 0 Then
@@ -161,7 +161,7 @@ Friend Class vbfdb
         If key = Nothing Then
             Return True
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
+        Dim k() As Byte = str2byte(key)
         vbfdb_delete(dbf, k(0), k.GetLength(0))
         Return True
     End Function
@@ -176,7 +176,7 @@ Friend Class vbfdb
         If key = Nothing Then
             Return Nothing
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
+        Dim k() As Byte = str2byte(key)
         ret = vbfdb_fetch(dbf, k(0), k.GetLength(0))
         ' A zero-length stored value comes back as Nothing, the same as a missing key, so callers
         ' cannot tell the two apart.
@@ -200,12 +200,12 @@ Friend Class vbfdb
         Dim ret As datum
         If dbf = 0 Then
             MsgBox("Null db reference")
-            Return CBool(False)
+            Return False
         End If
         If key = Nothing Then
             Return Nothing
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
+        Dim k() As Byte = str2byte(key)
         ret = vbfdb_fetch(dbf, k(0), k.GetLength(0))
         If (ret.dptr <> 0&) And (ret.dsize > 0) Then
             Dim dest(ret.dsize - 1) As Byte
@@ -228,8 +228,8 @@ Friend Class vbfdb
         If key = Nothing Then
             Return -4
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
-        Dim v() As Byte = CType(str2byte(val), System.Byte())
+        Dim k() As Byte = str2byte(key)
+        Dim v() As Byte = str2byte(val)
         ' Null and empty values both take this branch, because str2byte returns Nothing for
         ' either. A zero-length value is stored, with a dummy byte as the pointer target.
         If val = Nothing Then
@@ -248,7 +248,7 @@ Friend Class vbfdb
         If key = Nothing Then
             Return -4
         End If
-        Dim k() As Byte = CType(str2byte(key), System.Byte())
+        Dim k() As Byte = str2byte(key)
         If val Is Nothing OrElse val.Length = 0 Then
             Return vbfdb_store(dbf, k(0), k.GetLength(0), CType(0, System.Byte), 0)
         Else
@@ -295,7 +295,7 @@ Friend Class vbfdb
     Friend Function Keys()
         If dbf = 0 Then
             MsgBox("Null db reference")
-            Return CBool(False)
+            Return False
         End If
         Dim key_list As New System.Collections.ArrayList
 
