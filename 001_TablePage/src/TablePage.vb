@@ -157,7 +157,7 @@ Public Class TablePage : Inherits Drawing.Printing.PrintDocument
       '未指定纸型
       If (paperWidth > 0 And paperHeight > 0) Then
         Dim customPaperSize As PaperSize
-        customPaperSize = New PaperSize("Custom", CInt(paperWidth), CInt(paperHeight))
+        customPaperSize = New PaperSize("Custom", paperWidth, paperHeight)
         DefaultPageSettings.PaperSize = customPaperSize
       End If
     End If

@@ -15,7 +15,7 @@ Public Class FrmCtrlWithWB
     End Function
 
     Public Overridable Function SetConfig(ByRef hs As Hashtable) As Boolean Implements IExtWebbrowser.SetConfig
-        WebBrowser.ObjectForScripting = CObj(Me)
+        WebBrowser.ObjectForScripting = Me
         Config = New Hashtable
         Dim k As Object
         For Each k In hs.Keys
