@@ -200,15 +200,15 @@ namespace ListViewUpDown
                 // The rows are swapped by exchanging sub-item texts, not by moving items. Both
                 // clones are taken first so that each side's old text survives the overwrite.
                 // Other item properties stay where they were.
-                ListViewItem itemToDown = (ListViewItem) LstMain.Items[index].Clone();
-                ListViewItem itemToUp = (ListViewItem) LstMain.Items[targetIndex].Clone();
+                ListViewItem itemToUp = (ListViewItem) LstMain.Items[index].Clone();
+                ListViewItem itemToDown = (ListViewItem) LstMain.Items[targetIndex].Clone();
                 // The count comes from the moving row, so the neighbouring row must have at least
                 // as many sub-items.
-                int lastSubItem = itemToDown.SubItems.Count - 1;
+                int lastSubItem = itemToUp.SubItems.Count - 1;
                 for (int j = 0; j <= lastSubItem; j++)
                 {
-                    LstMain.Items[targetIndex].SubItems[j].Text = itemToDown.SubItems[j].Text;
-                    LstMain.Items[index].SubItems[j].Text = itemToUp.SubItems[j].Text;
+                    LstMain.Items[targetIndex].SubItems[j].Text = itemToUp.SubItems[j].Text;
+                    LstMain.Items[index].SubItems[j].Text = itemToDown.SubItems[j].Text;
                 }
                 // The selection follows the moved text, so repeated clicks keep moving the same
                 // row.
